@@ -23,10 +23,10 @@ Public Module SPListItemExensions
                      ' String for such fields. Otherwise the conversion fails and Nothing is
                      ' returned.
                      If TypeOf (temp) Is Guid Then
-                         Dim strTemp = temp.ToString
+                         Dim strTemp As Object = temp.ToString
                          Return strTemp
                      ElseIf TypeOf (temp) Is SPFieldLookupValue Then
-                         Dim strTemp = temp.ToString
+                         Dim strTemp As Object = temp.ToString
                          Return strTemp
                      Else
                          Return temp

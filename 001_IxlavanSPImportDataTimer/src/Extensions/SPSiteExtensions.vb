@@ -47,14 +47,15 @@ Public Module SPSiteExtensions
             Else
                 For Each web As SPWeb In site.AllWebs
                     Try
-                        Return web.Lists.TryGetList(value)
+                        Dim found As SPList = web.Lists.TryGetList(value)
+                        If found IsNot Nothing Then Return found
                     Catch
                     End Try
                 Next
             End If
         End Using
 
-        ' Reached when no web holds the list with that ID, or when the site has no webs.
+        ' Reached when no web holds the list with that ID or title, or when the site has no webs.
         Return Nothing
     End Function
 End Module

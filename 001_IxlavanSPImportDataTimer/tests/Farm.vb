@@ -1,0 +1,93 @@
+Imports Microsoft.SharePoint
+Imports Microsoft.SharePoint.Administration
+Imports MySql.Data.MySqlClient
+Imports Ixlavan.SP.ImportDataTimer
+
+''' <summary>
+''' Test helpers: a small content database loaded with the part's lists, the source tables on
+''' MariaDB, and the timer run as the farm's example does it.
+''' </summary>
+Public Module Farm
+    ''' <summary>The MariaDB connection, from IMPORT_TEST_MARIADB; the default fits .ci/run.</summary>
+    Public ReadOnly MariaDb As String = If(Environment.GetEnvironmentVariable("IMPORT_TEST_MARIADB"), "Server=localhost;Database=importtest;Uid=importer;Pwd=importer")
+
+    Public ReadOnly Products As XElement =
+        <List Title="Products" Url="Lists/Products">
+            <Field DisplayName="UniqueField"/><Field DisplayName="Owner" Type="User"/><Field DisplayName="Price"/>
+        </List>
+
+    Public Sub Sql(ByVal statements As String)
+        Using connection As New MySqlConnection(MariaDb)
+            connection.Open()
+            Call New MySqlCommand(statements, connection).ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>Loads a site at http://localhost with the given lists on its root web and a Staff list in the web /hr.</summary>
+    Public Function Load(ByVal ParamArray lists As XElement()) As SPWeb
+        Dim path As String = IO.Path.GetTempFileName()
+        Dim content As XElement =
+            <Farm><WebApplication Url="http://localhost"><ContentDatabase><Site Url="http://localhost">
+                <User ID="1" Name="Ann Smith" LoginName="contoso\ann"/>
+                <User ID="2" Name="Ann" LoginName="contoso\annie"/>
+                <User ID="3" Name="Bob Stone" LoginName="contoso\bob"/>
+                <Web Url="/"><%= lists %>
+                    <Web Url="/hr"><List Title="Staff" Url="Lists/Staff"/></Web>
+                </Web>
+            </Site></ContentDatabase></WebApplication></Farm>
+        content.Save(path)
+        SPFarm.Load(path, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Elements.xml"))
+        Return New SPSite("http://localhost").OpenWeb()
+    End Function
+
+    Public Function Settings(ByVal ParamArray items As XElement()) As XElement
+        Return <List Title="ImportDataTimerSettings" Url="Lists/ImportDataTimerSettings"><%= items %></List>
+    End Function
+
+    ''' <summary>A settings item that imports the SQL's rows into Products.</summary>
+    Public Function Setting(ByVal title As String, ByVal sql As String, Optional ByVal status As String = "Active", Optional ByVal provider As String = "mysql", Optional ByVal logging As String = "Verbose", Optional ByVal dateFilter As String = "20000101000000") As XElement
+        Return <Item>
+                   <Value Field="Title"><%= title %></Value>
+                   <Value Field="Destination List">Products</Value>
+                   <Value Field="Provider Type"><%= provider %></Value>
+                   <Value Field="Connection String"><%= If(provider = "odbc", "Driver={MariaDB Unicode};", "") & MariaDb %></Value>
+                   <Value Field="SQL"><%= sql %></Value>
+                   <Value Field="Recurrence">;#Hourly;#1;#;#;#;#;#;#;#;#</Value>
+                   <Value Field="Event Logging"><%= logging %></Value>
+                   <Value Field="Status"><%= status %></Value>
+                   <Value Field="Event Retention">30</Value>
+                   <Value Field="DateFilter"><%= dateFilter %></Value>
+               </Item>
+    End Function
+
+    ''' <summary>Activates the import feature on the site, runs its jobs on the content database and deactivates it.</summary>
+    Public Sub RunTimer()
+        Dim site As New SPSite("http://localhost")
+        Dim properties As New SPFeatureReceiverProperties With {.Feature = New SPFeature With {.Parent = site}}
+        Dim receiver As New IxlavanImportTimerJobEventReceiver()
+        receiver.FeatureActivated(properties)
+        For Each job As SPJobDefinition In site.WebApplication.JobDefinitions
+            job.Execute(site.WebApplication.ContentDatabases(0).Id)
+        Next
+        receiver.FeatureDeactivating(properties)
+    End Sub
+
+    Public Function Items(ByVal web As SPWeb, ByVal title As String) As List(Of SPListItem)
+        Return web.Lists.TryGetList(title).Items.ToList()
+    End Function
+
+    ''' <summary>The Products items as "UniqueField Title Price".</summary>
+    Public Function Rows(ByVal web As SPWeb) As String()
+        Return Items(web, "Products").Select(Function(i) String.Join(" ", i("UniqueField"), i("Title"), i("Price"))).ToArray()
+    End Function
+
+    ''' <summary>The history entries as "Level: Message".</summary>
+    Public Function History(ByVal web As SPWeb) As String()
+        Return Items(web, "ImportDataTimerHistory").Select(Function(i) String.Concat(i("Log Level"), ": ", i("Message"))).ToArray()
+    End Function
+
+    ''' <summary>The Last Occurrence Result of the settings item with that title.</summary>
+    Public Function LastResult(ByVal web As SPWeb, ByVal title As String) As SPFieldUrlValue
+        Return New SPFieldUrlValue(Items(web, "ImportDataTimerSettings").First(Function(i) i("Title") = title)("Last Occurrence Result"))
+    End Function
+End Module
