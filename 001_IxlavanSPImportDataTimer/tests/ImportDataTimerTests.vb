@@ -4,10 +4,19 @@ Imports Xunit
 Imports Ixlavan.SP.ImportDataTimer
 Imports Ixlavan.SP.ImportDataTimer.Extensions
 
-' The tests share SPFarm.Local and the MariaDB tables.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 Public Class ImportDataTimerTests
+
+    ''' <summary>Activates the import feature on the site, runs its jobs on the content database and deactivates it.</summary>
+    Private Shared Sub RunTimer()
+        Dim site As New SPSite("http://localhost")
+        Dim properties As New SPFeatureReceiverProperties With {.Feature = New SPFeature With {.Parent = site}}
+        Dim receiver As New IxlavanImportTimerJobEventReceiver()
+        receiver.FeatureActivated(properties)
+        For Each job As SPJobDefinition In site.WebApplication.JobDefinitions
+            job.Execute(site.WebApplication.ContentDatabases(0).Id)
+        Next
+        receiver.FeatureDeactivating(properties)
+    End Sub
 
     <Fact>
     Public Sub FeaturesInstallTheHourlyJobAndRemoveEveryJobOfItsName()
@@ -90,9 +99,7 @@ Public Class ImportDataTimerTests
     <Fact>
     Public Sub TestModeAddsOneNewItemWithGuidsAndLogsEverything()
         Sql("DROP TABLE IF EXISTS p1_test; CREATE TABLE p1_test (sku VARCHAR(9), name VARCHAR(30)); INSERT INTO p1_test VALUES ('A1', 'Widget'), ('B2', 'Gadget')")
-        Products.Add(<Item ID="1"><Value Field="UniqueField">A1</Value><Value Field="Title">Old</Value></Item>)
-        Dim web As SPWeb = Load(Products, Settings(Setting("Trial", "SELECT sku AS UniqueField, name AS Title FROM p1_test", status:="Test", logging:="Error", dateFilter:="29991231000000")))
-        Products.Elements("Item").Remove()
+        Dim web As SPWeb = Load(ProductsWith(<Item ID="1"><Value Field="UniqueField">A1</Value><Value Field="Title">Old</Value></Item>), Settings(Setting("Trial", "SELECT sku AS UniqueField, name AS Title FROM p1_test", status:="Test", logging:="Error", dateFilter:="29991231000000")))
         RunTimer()
         Dim productItems As List(Of SPListItem) = Items(web, "Products")
         Assert.Equal(2, productItems.Count)
@@ -152,29 +159,6 @@ Public Class ImportDataTimerTests
         Assert.Same(staff, New SPSite("http://localhost").TryFindList("Staff"))
         Assert.Same(staff, New SPSite("http://localhost").TryFindList("/hr/Lists/Staff"))
         Assert.Null(New SPSite("http://localhost").TryFindList("Missing"))
-    End Sub
-
-    <Fact>
-    Public Sub ItemHelpersReadValuesUrlsAndMajorVersions()
-        Dim web As SPWeb = Load(
-            <List Title="Docs" Url="Docs" Type="DocumentLibrary" EnableVersioning="true"><Field DisplayName="Price"/>
-                <Item ID="1"><Value Field="Title">Draft</Value><Value Field="Price">5</Value><Version Label="2.1" Level="Draft"/><Version Label="2.0" Level="Published"/></Item>
-                <Item ID="2"><Value Field="Title">Current</Value><Version Label="3.0" Level="Draft"/><Version Label="2.0" Level="Published"/></Item>
-            </List>,
-            <List Title="Plain" Url="Plain" Type="DocumentLibrary"><Item ID="1"/></List>)
-        Dim draft As SPListItem = Items(web, "Docs")(0)
-        Assert.Equal("Draft", draft.TryGetValue(Of String)("Title"))
-        Assert.Equal(5, draft.TryGetValue(Of Integer)("Price"))
-        Assert.Null(draft.TryGetValue(Of String)("Missing"))
-        Assert.Equal("Draft", draft.TryGetValue(Of String)(SPBuiltInFieldId.Title))
-        Assert.Equal("Draft", draft.TryGetValue(Of String)(0))
-        Assert.Equal("http://localhost/Docs/1_.000", draft.FullUrl())
-
-        Assert.Same(draft.File.Versions.GetVersionFromLabel("2.0").File, draft.GetMajorVersionFile())
-        Dim current As SPListItem = Items(web, "Docs")(1)
-        Assert.Same(current.File, current.GetMajorVersionFile())
-        Dim plain As SPListItem = Items(web, "Plain")(0)
-        Assert.Same(plain.File, plain.GetMajorVersionFile())
     End Sub
 
 End Class

@@ -1,11 +1,14 @@
 Imports Microsoft.SharePoint
 Imports Microsoft.SharePoint.Administration
 Imports MySql.Data.MySqlClient
-Imports Ixlavan.SP.ImportDataTimer
+Imports Xunit
+
+' The tests share SPFarm.Local and the MariaDB tables.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Test helpers: a small content database loaded with the part's lists, the source tables on
-''' MariaDB, and the timer run as the farm's example does it.
+''' MariaDB; compiled into each part's tests.
 ''' </summary>
 Public Module Farm
     ''' <summary>The MariaDB connection, from IMPORT_TEST_MARIADB; the default fits .ci/run.</summary>
@@ -15,6 +18,15 @@ Public Module Farm
         <List Title="Products" Url="Lists/Products">
             <Field DisplayName="UniqueField"/><Field DisplayName="Owner" Type="User"/><Field DisplayName="Price"/>
         </List>
+
+    ''' <summary>The Products list holding the given items.</summary>
+    Public Function ProductsWith(ByVal ParamArray items As XElement()) As XElement
+        Dim list As New XElement(Products)
+        list.Add(items)
+        Return list
+    End Function
+
+    Public ReadOnly StaffId As New Guid("5f0c9a3e-2d47-4c1b-9a8e-0b6f1d2c3e4a")
 
     Public Sub Sql(ByVal statements As String)
         Using connection As New MySqlConnection(MariaDb)
@@ -32,7 +44,7 @@ Public Module Farm
                 <User ID="2" Name="Ann" LoginName="contoso\annie"/>
                 <User ID="3" Name="Bob Stone" LoginName="contoso\bob"/>
                 <Web Url="/"><%= lists %>
-                    <Web Url="/hr"><List Title="Staff" Url="Lists/Staff"/></Web>
+                    <Web Url="/hr"><List Title="Staff" Url="Lists/Staff" Id=<%= StaffId %>><Field DisplayName="UniqueField"/></List></Web>
                 </Web>
             </Site></ContentDatabase></WebApplication></Farm>
         content.Save(path)
@@ -41,14 +53,17 @@ Public Module Farm
     End Function
 
     Public Function Settings(ByVal ParamArray items As XElement()) As XElement
-        Return <List Title="ImportDataTimerSettings" Url="Lists/ImportDataTimerSettings"><%= items %></List>
+        ' Status and Event Retention are part 001's; part 002 ignores them.
+        Return <List Title="ImportDataTimerSettings" Url="Lists/ImportDataTimerSettings">
+                   <Field DisplayName="Status"/><Field DisplayName="Event Retention"/><%= items %>
+               </List>
     End Function
 
-    ''' <summary>A settings item that imports the SQL's rows into Products.</summary>
-    Public Function Setting(ByVal title As String, ByVal sql As String, Optional ByVal status As String = "Active", Optional ByVal provider As String = "mysql", Optional ByVal logging As String = "Verbose", Optional ByVal dateFilter As String = "20000101000000") As XElement
+    ''' <summary>A settings item that imports the SQL's rows into the destination list.</summary>
+    Public Function Setting(ByVal title As String, ByVal sql As String, Optional ByVal status As String = "Active", Optional ByVal provider As String = "mysql", Optional ByVal logging As String = "Verbose", Optional ByVal dateFilter As String = "20000101000000", Optional ByVal destination As String = "Products") As XElement
         Return <Item>
                    <Value Field="Title"><%= title %></Value>
-                   <Value Field="Destination List">Products</Value>
+                   <Value Field="Destination List"><%= destination %></Value>
                    <Value Field="Provider Type"><%= provider %></Value>
                    <Value Field="Connection String"><%= If(provider = "odbc", "Driver={MariaDB Unicode};", "") & MariaDb %></Value>
                    <Value Field="SQL"><%= sql %></Value>
@@ -59,18 +74,6 @@ Public Module Farm
                    <Value Field="DateFilter"><%= dateFilter %></Value>
                </Item>
     End Function
-
-    ''' <summary>Activates the import feature on the site, runs its jobs on the content database and deactivates it.</summary>
-    Public Sub RunTimer()
-        Dim site As New SPSite("http://localhost")
-        Dim properties As New SPFeatureReceiverProperties With {.Feature = New SPFeature With {.Parent = site}}
-        Dim receiver As New IxlavanImportTimerJobEventReceiver()
-        receiver.FeatureActivated(properties)
-        For Each job As SPJobDefinition In site.WebApplication.JobDefinitions
-            job.Execute(site.WebApplication.ContentDatabases(0).Id)
-        Next
-        receiver.FeatureDeactivating(properties)
-    End Sub
 
     Public Function Items(ByVal web As SPWeb, ByVal title As String) As List(Of SPListItem)
         Return web.Lists.TryGetList(title).Items.ToList()
