@@ -332,6 +332,7 @@ Public Class Job
         ' In test mode an existing match is never overwritten; a new item is returned instead.
         If IsTestMode Then
           Log.AddHistory(LogLevel.Information, "While in TEST MODE the existing item will not be overwritten.  A new item will be created instead.")
+          isNew = True
           Return _destinationSpList.Items.Add
         Else
           isNew = False

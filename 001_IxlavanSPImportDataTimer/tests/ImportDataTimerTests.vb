@@ -106,6 +106,7 @@ Public Class ImportDataTimerTests
         Assert.Equal("A1 Old ", Rows(web)(0))
         Assert.True(Guid.TryParse(productItems(1)("Title"), Nothing) AndAlso Guid.TryParse(productItems(1)("UniqueField"), Nothing))
         Assert.Contains(History(web), Function(h) h.StartsWith("VerboseDebug: Timer version number"))
+        Assert.Contains("Information: Added 1 new items, updated 0 existing items, updated 0 total fields.", History(web))
         Assert.Equal("Success", LastResult(web, "Trial").Description)
     End Sub
 
