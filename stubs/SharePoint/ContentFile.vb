@@ -101,7 +101,7 @@ Namespace Microsoft.SharePoint.Administration
         Private Shared Function SaveWeb(ByVal web As SPWeb) As XElement
             Return <Web Url=<%= web.ServerRelativeUrl %>>
                        <%= From l In web.Lists Select
-                           <List Title=<%= l.Title %> Url=<%= l.RootFolderUrl.Substring(web.ServerRelativeUrl.TrimEnd("/"c).Length + 1) %> Id=<%= l.ID %>
+                           <List Title=<%= l.Title %> Url=<%= web.RelativeUrlOf(l.RootFolderUrl) %> Id=<%= l.ID %>
                                Type=<%= If(TypeOf l Is SPDocumentLibrary, "DocumentLibrary", Nothing) %> EnableVersioning=<%= If(l.EnableVersioning, "true", Nothing) %>>
                                <%= From f In l.Fields Skip 2 Select <Field DisplayName=<%= f.Title %> Name=<%= f.InternalName %> Type=<%= f.Type %>/> %>
                                <%= From i In l.Items Select

@@ -45,16 +45,22 @@ Namespace Microsoft.SharePoint
             End Get
         End Property
 
+        Private ReadOnly Property ServerRelativeUrl As String
+            Get
+                Return String.Format("{0}/{1}_.000", ParentList.RootFolderUrl, ID)
+            End Get
+        End Property
+
         ''' <summary>The web-relative URL of the item.</summary>
         Public ReadOnly Property Url As String
             Get
-                Return String.Format("{0}/{1}_.000", ParentList.RootFolderUrl.Substring(Web.ServerRelativeUrl.TrimEnd("/"c).Length + 1), ID)
+                Return Web.RelativeUrlOf(ServerRelativeUrl)
             End Get
         End Property
 
         Public ReadOnly Property Xml As String
             Get
-                Dim absoluteUrl As New Uri(String.Format("{0}{1}/{2}_.000", Web.Site.HostUrl, ParentList.RootFolderUrl, ID))
+                Dim absoluteUrl As New Uri(Web.Site.HostUrl & ServerRelativeUrl)
                 Return <z:row xmlns:z="#RowsetSchema" ows_EncodedAbsUrl=<%= absoluteUrl.AbsoluteUri %>/>.ToString()
             End Get
         End Property

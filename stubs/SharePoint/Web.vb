@@ -119,6 +119,11 @@ Namespace Microsoft.SharePoint
             End Get
         End Property
 
+        ''' <summary>The web-relative form of a server-relative URL under this web.</summary>
+        Friend Function RelativeUrlOf(ByVal serverRelativeUrl As String) As String
+            Return serverRelativeUrl.Substring(Me.ServerRelativeUrl.TrimEnd("/"c).Length + 1)
+        End Function
+
         ''' <summary>The list whose folder holds the absolute or server-relative URL.</summary>
         Public Function GetList(ByVal url As String) As SPList
             Dim path As String = PathOf(url)
