@@ -37,19 +37,33 @@ Public Module Farm
 
     ''' <summary>Loads a site at http://localhost with the given lists on its root web and a Staff list in the web /hr.</summary>
     Public Function Load(ByVal ParamArray lists As XElement()) As SPWeb
-        Dim path As String = IO.Path.GetTempFileName()
-        Dim content As XElement =
-            <Farm><WebApplication Url="http://localhost"><ContentDatabase><Site Url="http://localhost">
+        LoadFarm(FarmWith(
+            <Site Url="http://localhost">
                 <User ID="1" Name="Ann Smith" LoginName="contoso\ann"/>
                 <User ID="2" Name="Ann" LoginName="contoso\annie"/>
                 <User ID="3" Name="Bob Stone" LoginName="contoso\bob"/>
                 <Web Url="/"><%= lists %>
                     <Web Url="/hr"><List Title="Staff" Url="Lists/Staff" Id=<%= StaffId %>><Field DisplayName="UniqueField"/></List></Web>
                 </Web>
-            </Site></ContentDatabase></WebApplication></Farm>
-        content.Save(path)
-        SPFarm.Load(path, IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Elements.xml"))
+            </Site>))
         Return New SPSite("http://localhost").OpenWeb()
+    End Function
+
+    ''' <summary>A farm whose web application at http://localhost has a content database for each site.</summary>
+    Public Function FarmWith(ByVal ParamArray sites As XElement()) As XElement
+        Return <Farm><WebApplication Url="http://localhost"><%= From s In sites Select <ContentDatabase><%= s %></ContentDatabase> %></WebApplication></Farm>
+    End Function
+
+    ''' <summary>Makes SPFarm.Local from the farm, with the part's lists on each site's root web unless withPartLists is False.</summary>
+    Public Sub LoadFarm(ByVal farm As XElement, Optional ByVal withPartLists As Boolean = True)
+        Dim path As String = IO.Path.GetTempFileName()
+        farm.Save(path)
+        SPFarm.Load(path, If(withPartLists, {IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Elements.xml")}, {}))
+    End Sub
+
+    ''' <summary>A site collection below the server's root, at http://localhost/sites/x, with a Jobs list and the given lists.</summary>
+    Public Function OtherSite(ByVal ParamArray lists As XElement()) As XElement
+        Return <Site Url="http://localhost/sites/x"><Web Url="/sites/x"><List Title="Jobs" Url="Lists/Jobs"><Field DisplayName="UniqueField"/></List><%= lists %></Web></Site>
     End Function
 
     Public Function Settings(ByVal ParamArray items As XElement()) As XElement

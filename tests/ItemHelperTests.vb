@@ -21,9 +21,16 @@ Public Class ItemHelperTests
         Assert.Equal("Draft", draft.TryGetValue(Of String)(0))
         Assert.Equal("http://localhost/Docs/1_.000", draft.FullUrl())
 
-        Assert.Same(draft.File.Versions.GetVersionFromLabel("2.0").File, draft.GetMajorVersionFile())
-        Dim current As SPListItem = Items(web, "Docs")(1)
-        Assert.Same(current.File, current.GetMajorVersionFile())
+        ' Version labels read the same where the decimal separator is a comma.
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Same(draft.File.Versions.GetVersionFromLabel("2.0").File, draft.GetMajorVersionFile())
+            Dim current As SPListItem = Items(web, "Docs")(1)
+            Assert.Same(current.File, current.GetMajorVersionFile())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         Dim plain As SPListItem = Items(web, "Plain")(0)
         Assert.Same(plain.File, plain.GetMajorVersionFile())
     End Sub

@@ -49,6 +49,8 @@ Public Class ImportDataTimerJob
             Using web As SPWeb = adminSite.OpenWeb()
 
                 Dim settingsList As SPList = web.Lists.TryGetList(SETTINGS_LIST_TITLE)
+                ' A site without the settings list has nothing to run.
+                If settingsList Is Nothing Then Return
 
                 Dim dataToExecute As SPListItemCollection = GetItemsToExecute(web, settingsList)
 

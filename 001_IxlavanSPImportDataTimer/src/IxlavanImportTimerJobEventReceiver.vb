@@ -9,6 +9,9 @@ Public Class IxlavanImportTimerJobEventReceiver
         ' The parent is used as an SPSite, so the feature must be site-scoped.
         Dim site As SPSite = properties.Feature.Parent
 
+        ' Remove the job of an earlier activation, so the web application holds only one
+        FeatureDeactivating(properties)
+
         ' Install a new job
         Dim job As New ImportDataTimerJob(ImportDataTimerJob.JOB_NAME, site.WebApplication)
 

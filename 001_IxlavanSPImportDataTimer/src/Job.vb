@@ -293,7 +293,7 @@ Public Class Job
 
     For Each col As DataColumn In dt.Columns
       ' Query column names are matched against destination field display names.
-      If Not fields.ContainsFieldWithStaticName(_destinationSpList.Fields(col.ColumnName).StaticName) Then
+      If Not fields.ContainsField(col.ColumnName) Then
         isError = True
         Log.AddHistory(LogLevel.Critical, "Query expects column with a display name of '" & col.ColumnName & "'.")
       End If
@@ -410,11 +410,11 @@ Public Class Job
 
               '' If the user is not found by excact match
               '' then try a loose search by displayname.
-              If foundUser Is Nothing Then
+              ' An empty source value is not searched, since every name starts with it.
+              If foundUser Is Nothing AndAlso sourceColumnValue <> "" Then
                 For Each u As Microsoft.SharePoint.SPUser In users
-                  ' An empty source value matches the first user in the collection, because
-                  ' every name starts with an empty string. Otherwise the first user whose name
-                  ' or login begins with the value wins, in collection order.
+                  ' The first user whose name or login begins with the value wins, in collection
+                  ' order.
                   If u.Name.ToLower.StartsWith(sourceColumnValue.ToLower) OrElse u.LoginName.ToLower.StartsWith(sourceColumnValue.ToLower) OrElse u.ID.ToString = sourceColumnValue Then
                     foundUser = u
                     message.Append(String.Format("Found user: '{0}'", u.ToString)).AppendLine()
@@ -610,14 +610,16 @@ Public Class Job
   Public Sub SetStatus(ByVal Value As String, ByVal message As String)
 
     ' Recurrence holds a multi-column value, and every status change stamps column 8 with the
-    ' current time.
-    Dim frequency As New Microsoft.SharePoint.SPFieldMultiColumnValue(Item("Recurrence").ToString())
+    ' current time. An empty Recurrence is left empty, so the status is still saved.
+    If Not String.IsNullOrEmpty(Item("Recurrence")) Then
+      Dim frequency As New Microsoft.SharePoint.SPFieldMultiColumnValue(Item("Recurrence").ToString())
 
-    ''<optimization>
-    '' Date run last time is column 8.
-    frequency(8) = Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt")
+      ''<optimization>
+      '' Date run last time is column 8.
+      frequency(8) = Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt")
 
-    Item("Recurrence") = frequency.ToString
+      Item("Recurrence") = frequency.ToString
+    End If
 
     '' Create link to event for users to click for easier viewing.
     Dim historyUrl As New Microsoft.SharePoint.SPFieldUrlValue

@@ -30,6 +30,7 @@ Public Class ImportDataTimerTests
 
         Dim importFeature As New IxlavanImportTimerJobEventReceiver()
         importFeature.FeatureActivated(properties)
+        importFeature.FeatureActivated(properties)
         Dim job As SPJobDefinition = Assert.Single(jobs)
         Assert.Equal("ImportDataTimerJob", job.Name)
         Dim schedule As SPHourlySchedule = Assert.IsType(Of SPHourlySchedule)(job.Schedule)
@@ -88,10 +89,10 @@ Public Class ImportDataTimerTests
     <Fact>
     Public Sub UserColumnsMatchExactlyFirstThenByPrefixAndUnknownUsersOnlyWarn()
         Sql("DROP TABLE IF EXISTS p1_owners; CREATE TABLE p1_owners (sku VARCHAR(9), owner VARCHAR(30));
-             INSERT INTO p1_owners VALUES ('U1', 'ann'), ('U2', 'contoso\\ann'), ('U3', 'bo'), ('U4', '3'), ('U5', 'zed')")
+             INSERT INTO p1_owners VALUES ('U1', 'ann'), ('U2', 'contoso\\ann'), ('U3', 'bo'), ('U4', '3'), ('U5', 'zed'), ('U6', NULL)")
         Dim web As SPWeb = Load(Products, Settings(Setting("Owners", "SELECT sku AS UniqueField, owner AS Owner FROM p1_owners")))
         RunTimer()
-        Assert.Equal({"2;#Ann", "1;#Ann Smith", "3;#Bob Stone", "3;#Bob Stone", Nothing}, Items(web, "Products").Select(Function(i) i("Owner")))
+        Assert.Equal({"2;#Ann", "1;#Ann Smith", "3;#Bob Stone", "3;#Bob Stone", Nothing, Nothing}, Items(web, "Products").Select(Function(i) i("Owner")))
         Assert.Contains("Warning: Record number: 5Could not find user:zed.", History(web))
         Assert.Equal("Success", LastResult(web, "Owners").Description)
     End Sub
@@ -144,9 +145,13 @@ Public Class ImportDataTimerTests
         Next
         Assert.Equal("Provider type was not found.", settingsItems(0)("Last Occurrence Message"))
         Assert.Contains("SQL syntax", settingsItems(1)("Last Occurrence Message"))
-        Assert.Contains("Colour", settingsItems(2)("Last Occurrence Message"))
+        Assert.Equal("Destination list is missing column names.", settingsItems(2)("Last Occurrence Message"))
         Assert.Equal("Success", LastResult(web, "Good").Description)
         Assert.Equal({"G1  "}, Rows(web))
+
+        ' A content database whose site has no settings list is passed over.
+        LoadFarm(FarmWith(<Site Url="http://localhost"><Web Url="/"/></Site>), False)
+        RunTimer()
     End Sub
 
     <Fact>
@@ -160,6 +165,13 @@ Public Class ImportDataTimerTests
         Assert.Same(staff, New SPSite("http://localhost").TryFindList("Staff"))
         Assert.Same(staff, New SPSite("http://localhost").TryFindList("/hr/Lists/Staff"))
         Assert.Null(New SPSite("http://localhost").TryFindList("Missing"))
+
+        ' Server-relative URLs, with or without the leading slash, in a site below the server's root
+        LoadFarm(FarmWith(OtherSite()))
+        Dim jobs As SPList = New SPSite("http://localhost/sites/x").OpenWeb().Lists.TryGetList("Jobs")
+        For Each reference As String In {"/sites/x/Lists/Jobs", "sites/x/Lists/Jobs"}
+            Assert.Same(jobs, New SPSite("http://localhost/sites/x").TryFindList(reference))
+        Next
     End Sub
 
 End Class

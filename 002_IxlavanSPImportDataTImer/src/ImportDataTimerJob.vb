@@ -96,99 +96,103 @@ Public Class ImportDataTimerJob
         contentDatabase = webApp.ContentDatabases(targetInstanceId)
         ' Only the first site collection of the content database is read, and its root web holds
         ' the settings.
-        Using site As New SPSite(contentDatabase.Sites(0).Url)
-            Using web As SPWeb = site.OpenWeb
-                For Each item As SPListItem In GetItemsToExecute(web)
-                    ' Creating the logger adds a results item straight away, and disposing it
-                    ' writes the outcome. Every due item therefore gets a result, even an invalid
-                    ' one. Until the level is set from the settings, only Warning and more severe
-                    ' history is stored.
-                    Using logger As New Logger(item(SPBuiltInFieldId.Title).ToString, LogLevel.Warning, ResultsList(web), HistoryList(web))
-                        ' Set these values here so that they are used for the first history item ("started")
-                        logger.Result = "Failed"
-                        logger.ResultMessage = "Failed at start of execution."
-
-                        ' Read the settings
-                        Dim setting As New SettingItem(item)
-                        ' An invalid item still has its recurrence moved on, so it is not picked
-                        ' up again on every run. Its result stays "Failed" with the start message.
-                        If Not setting.IsValid Then
-                            logger.AddHistory(LogLevel.Critical, setting.InvalidReason)
-                            UpdateSettingsItem(logger, web, item)
-                            Continue For
-                        End If
-
-                        ' Save some time and set the logging level explicitly here.  Doing it this way prevents having to go 
-                        ' back to the list at the end only to decide not to add history items.
-                        logger.LogLevel = setting.EventLogging
-
-                        ' Marks the item "Running". UpdateSettingsItem replaces this once the
-                        ' import ends, whether it worked or failed.
-                        UpdateSettingsItemStatus(logger, web, item)
-                        logger.ResultMessage = "Failed trying to retrieve destination list."
-                        ' This sits outside the Try. If it throws, Execute ends, and the items
-                        ' still due wait for a later run.
-                        Dim destinationList As SPList = setting.DestinationList
-                        logger.AddHistory(LogLevel.Verbose, destinationList.Title)
-
-                        Try
-                            ' ResultMessage is set before each step and the Catch leaves it alone.
-                            ' The message saved when the logger is disposed therefore names the
-                            ' step that failed.
-                            logger.ResultMessage = "Failed trying to open the database connection."
-                            Using con As IDbConnection = setting.Connection
-                                con.Open()
-                                logger.AddHistory(LogLevel.Information, String.Format("Connection successfully opened."))
-
-                                logger.ResultMessage = "Failed trying to create the command to retreive data."
-                                Using com As IDbCommand = con.CreateCommand
-                                    com.CommandText = item("SQL").ToString()
-                                    logger.AddHistory(LogLevel.Information, String.Format("Command created: '{0}'", com.CommandText))
-
-                                    Dim itemCount As Integer = 0
-                                    logger.ResultMessage = "Failed trying to execute the data reader."
-                                    Using dr As IDataReader = com.ExecuteReader
-                                        ' Each row is saved on its own. If a later row fails, the
-                                        ' rows before it stay imported.
-                                        While (dr.Read())
-                                            itemCount += 1
-
-                                            ' itemCount is 1-based, so the first row reads "record
-                                            ' number 1".
-                                            logger.ResultMessage = String.Format("Failed at reading record number {0}.", itemCount)
-                                            logger.AddHistory(LogLevel.Information, String.Format("Reading record."))
-
-                                            ' Log field names and values
-                                            ShowValues(dr, logger)
-
-                                            DoItem(logger, dr, site.Url, setting.DestinationListUrl)
-                                        End While
-                                    End Using
-
-                                End Using
-                            End Using
-
-                            ' Success is set only after every row was saved and the reader and
-                            ' connection were closed.
-                            logger.Result = "Success"
-                            logger.ResultMessage = String.Empty
-
-                        Catch ex As Exception
-                            logger.AddHistory(LogLevel.Critical, String.Format("Failed to process job name '{0}'.", item(SPBuiltInFieldId.Title).ToString()))
-                            logger.AddHistory(LogLevel.Critical, ex.Message)
+        Try
+            Using site As New SPSite(contentDatabase.Sites(0).Url)
+                Using web As SPWeb = site.OpenWeb
+                    ' A site without the settings list has nothing to run.
+                    If SettingsList(web) Is Nothing Then Return
+                    For Each item As SPListItem In GetItemsToExecute(web)
+                        ' Creating the logger adds a results item straight away, and disposing it
+                        ' writes the outcome. Every due item therefore gets a result, even an invalid
+                        ' one. Until the level is set from the settings, only Warning and more severe
+                        ' history is stored.
+                        Using logger As New Logger(item(SPBuiltInFieldId.Title).ToString, LogLevel.Warning, ResultsList(web), HistoryList(web))
+                            ' Set these values here so that they are used for the first history item ("started")
                             logger.Result = "Failed"
-                        End Try
+                            logger.ResultMessage = "Failed at start of execution."
 
-                        UpdateSettingsItem(logger, web, item)
-                    End Using
-                Next
+                            ' Read the settings
+                            Dim setting As New SettingItem(item)
+                            ' An invalid item still has its recurrence moved on, so it is not picked
+                            ' up again on every run. Its result stays "Failed" with the start message.
+                            If Not setting.IsValid Then
+                                logger.AddHistory(LogLevel.Critical, setting.InvalidReason)
+                                UpdateSettingsItem(logger, web, item)
+                                Continue For
+                            End If
+
+                            ' Save some time and set the logging level explicitly here.  Doing it this way prevents having to go 
+                            ' back to the list at the end only to decide not to add history items.
+                            logger.LogLevel = setting.EventLogging
+
+                            ' Marks the item "Running". UpdateSettingsItem replaces this once the
+                            ' import ends, whether it worked or failed.
+                            UpdateSettingsItemStatus(logger, web, item)
+                            logger.ResultMessage = "Failed trying to retrieve destination list."
+                            Try
+                                Dim destinationList As SPList = setting.DestinationList
+                                logger.AddHistory(LogLevel.Verbose, destinationList.Title)
+
+                                ' ResultMessage is set before each step and the Catch leaves it alone.
+                                ' The message saved when the logger is disposed therefore names the
+                                ' step that failed.
+                                logger.ResultMessage = "Failed trying to open the database connection."
+                                Using con As IDbConnection = setting.Connection
+                                    con.Open()
+                                    logger.AddHistory(LogLevel.Information, String.Format("Connection successfully opened."))
+
+                                    logger.ResultMessage = "Failed trying to create the command to retreive data."
+                                    Using com As IDbCommand = con.CreateCommand
+                                        com.CommandText = item("SQL").ToString()
+                                        logger.AddHistory(LogLevel.Information, String.Format("Command created: '{0}'", com.CommandText))
+
+                                        Dim itemCount As Integer = 0
+                                        logger.ResultMessage = "Failed trying to execute the data reader."
+                                        Using dr As IDataReader = com.ExecuteReader
+                                            ' Each row is saved on its own. If a later row fails, the
+                                            ' rows before it stay imported.
+                                            While (dr.Read())
+                                                itemCount += 1
+
+                                                ' itemCount is 1-based, so the first row reads "record
+                                                ' number 1".
+                                                logger.ResultMessage = String.Format("Failed at reading record number {0}.", itemCount)
+                                                logger.AddHistory(LogLevel.Information, String.Format("Reading record."))
+
+                                                ' Log field names and values
+                                                ShowValues(dr, logger)
+
+                                                DoItem(logger, dr, site.Url, setting.DestinationListUrl)
+                                            End While
+                                        End Using
+
+                                    End Using
+                                End Using
+
+                                ' Success is set only after every row was saved and the reader and
+                                ' connection were closed.
+                                logger.Result = "Success"
+                                logger.ResultMessage = String.Empty
+
+                            Catch ex As Exception
+                                logger.AddHistory(LogLevel.Critical, String.Format("Failed to process job name '{0}'.", item(SPBuiltInFieldId.Title).ToString()))
+                                logger.AddHistory(LogLevel.Critical, ex.Message)
+                                logger.Result = "Failed"
+                            End Try
+
+                            UpdateSettingsItem(logger, web, item)
+                        End Using
+                    Next
+                End Using
             End Using
-        End Using
-        ' Set the class level UDLCollections to Nothing so that they do not hang around for a prolonged period.  One execution can import quite a bit of 
-        ' data and therefore memory, so we should try to release any holds asap.
-        _historyList = Nothing
-        _settingsList = Nothing
-        _resultsList = Nothing
+        Finally
+            ' Set the class level UDLCollections to Nothing so that they do not hang around for a prolonged period.  One execution can import quite a bit of 
+            ' data and therefore memory, so we should try to release any holds asap. This happens also when the run fails, so a run for
+            ' another content database finds its own lists.
+            _historyList = Nothing
+            _settingsList = Nothing
+            _resultsList = Nothing
+        End Try
     End Sub
 
     Private Sub UpdateSettingsItem(ByVal log As Logger, ByVal w As SPWeb, ByVal item As SPListItem)
@@ -201,9 +205,9 @@ Public Class ImportDataTimerJob
 
         ' Now that this was executed, update the last result so the user knows the outcome of this execution.
         Dim lastResult As New SPFieldUrlValue
-        ' Links to the results list filtered on this job's title, newest first. Only spaces are
-        ' encoded, so "Daily Sales" becomes FilterValue1=Daily%20Sales.
-        lastResult.Url = String.Format("{0}/AllItems.aspx?FilterField1=Title&FilterValue1={1}&&SortField=Started&SortDir=Desc", Url(ResultsList(w)), item(SPBuiltInFieldId.Title).ToString.Replace(" ", "%20"))
+        ' Links to the results list filtered on this job's title, newest first. The title is
+        ' escaped, so "Daily Sales" becomes FilterValue1=Daily%20Sales.
+        lastResult.Url = String.Format("{0}/AllItems.aspx?FilterField1=Title&FilterValue1={1}&&SortField=Started&SortDir=Desc", Url(ResultsList(w)), Uri.EscapeDataString(item(SPBuiltInFieldId.Title).ToString))
         lastResult.Description = log.Result
         item("Last Occurrence Result") = lastResult
 
@@ -220,7 +224,7 @@ Public Class ImportDataTimerJob
 
         ' Now that this was executed, update the last result so the user knows the outcome of this execution.
         Dim lastResult As New SPFieldUrlValue
-        lastResult.Url = String.Format("{0}/AllItems.aspx?FilterField1=Title&FilterValue1={1}&&SortField=Started&SortDir=Desc", Url(ResultsList(w)), item(SPBuiltInFieldId.Title).ToString.Replace(" ", "%20"))
+        lastResult.Url = String.Format("{0}/AllItems.aspx?FilterField1=Title&FilterValue1={1}&&SortField=Started&SortDir=Desc", Url(ResultsList(w)), Uri.EscapeDataString(item(SPBuiltInFieldId.Title).ToString))
         lastResult.Description = "Running"
         item("Last Occurrence Result") = lastResult
 
@@ -280,13 +284,13 @@ Public Class ImportDataTimerJob
                     If moearListItemField.Type = SPFieldType.User Then
                         Dim users As SPUserCollection = web.AllUsers
                         Dim userFieldValue As String = dr(i).ToString
-                        ' The loop does not stop at the first match, so the last matching user
-                        ' wins. An empty value is a prefix of every name and so matches all users.
-                        ' When nothing matches, the field keeps its old value.
+                        ' The first matching user wins. An empty value, a prefix of every name, is
+                        ' not matched. When nothing matches, the field keeps its old value.
                         For Each user As SPUser In users
-                            If user.Name.ToLower.StartsWith(userFieldValue.ToLower) OrElse user.LoginName.ToLower.StartsWith(userFieldValue.ToLower) OrElse user.ID.ToString = userFieldValue Then
+                            If userFieldValue <> "" AndAlso (user.Name.ToLower.StartsWith(userFieldValue.ToLower) OrElse user.LoginName.ToLower.StartsWith(userFieldValue.ToLower) OrElse user.ID.ToString = userFieldValue) Then
                                 log.AddHistory(LogLevel.Verbose, String.Format("'{0}': {1}.  (User field)", fieldName, user.Name))
                                 item(destList.Fields(fieldName).InternalName) = New SPFieldUserValue(web, user.ID, user.Name)
+                                Exit For
                             End If
                         Next
                     Else

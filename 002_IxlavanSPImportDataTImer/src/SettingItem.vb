@@ -135,54 +135,54 @@ Public Class SettingItem
         ' Accepts an absolute URL, a server-relative URL, a relative URL without the leading
         ' slash, a list GUID, or a list title, tested in that order.
         Dim valueFromSP As String = item("Destination List").ToString
-        ' The search is limited to the site collection that holds this setting item.
-        Using currentSite As New SPSite(item.FullUrl())
-            'See what the list reference looks like.
-            If valueFromSP.StartsWith("http") Then
-                Using currentWeb As SPWeb = currentSite.OpenWeb()
-                    Return currentWeb.GetList(valueFromSP)
-                End Using
-            ElseIf valueFromSP.StartsWith("/") Then
-                ' The web URL is everything up to the slash before "/Lists/":
-                ' "/sites/hr/Lists/Jobs" gives "/sites/hr/".
-                Dim relativeWebUrl As String = valueFromSP.Substring(0, valueFromSP.IndexOf("/Lists/") + 1)
-                Using currentWeb As SPWeb = currentSite.OpenWeb(relativeWebUrl)
-                    Return currentWeb.GetList(currentSite.Url & valueFromSP)
-                End Using
-            ElseIf valueFromSP.Contains("/") Then
-                'Relative url was specified without front slash.
-                valueFromSP = "/" & valueFromSP
-                ' Same split as the server-relative case, once the leading slash is added.
-                Dim relativeWebUrl As String = valueFromSP.Substring(0, valueFromSP.IndexOf("/Lists/") + 1)
-                Using currentWeb As SPWeb = currentSite.OpenWeb(relativeWebUrl)
-                    Return currentWeb.GetList(currentSite.Url & valueFromSP)
-                End Using
-            ElseIf IsGUID(valueFromSP) Then
-                ' Every web in the site collection is tried, and the first match wins. GetList
-                ' throws when the list is absent, hence the empty Catch.
-                For Each currentWeb As SPWeb In currentSite.AllWebs
-                    Try
-                        Return currentWeb.Lists.GetList(New Guid(valueFromSP), False)
-                    Catch
-                        'Purposely mask the error that normally gets thrown when a list is not found.
-                    End Try
-                Next
-            Else
-                'Assume that the value is the list title.
-                For Each currentWeb As SPWeb In currentSite.AllWebs
-                    Try
-                        ' TryGetList returns Nothing when no list has that title. With
-                        ' duplicate titles, the first web in AllWebs order wins.
-                        Dim foundList As SPList = currentWeb.Lists.TryGetList(valueFromSP)
-                        If foundList IsNot Nothing Then
-                            Return foundList
-                        End If
-                    Catch
-                        'Purposely mask the error that normally gets thrown when a list is not found.
-                    End Try
-                Next
-            End If
-        End Using
+        ' The search is limited to the site collection that holds this setting item. The list found
+        ' stays tied to that site, which the job disposes after the item's run.
+        Dim currentSite As SPSite = item.Web.Site
+        'See what the list reference looks like.
+        If valueFromSP.StartsWith("http") Then
+            Dim currentWeb As SPWeb = currentSite.OpenWeb()
+            Return currentWeb.GetList(valueFromSP)
+        ElseIf valueFromSP.StartsWith("/") Then
+            ' The web URL is everything up to the slash before "/Lists/":
+            ' "/sites/hr/Lists/Jobs" gives "/sites/hr/". Without "/Lists/" the web that holds
+            ' the URL is opened.
+            Dim relativeWebUrl As String = If(valueFromSP.Contains("/Lists/"), valueFromSP.Substring(0, valueFromSP.IndexOf("/Lists/") + 1), valueFromSP)
+            Dim currentWeb As SPWeb = currentSite.OpenWeb(relativeWebUrl)
+            Return currentWeb.GetList(valueFromSP)
+        ElseIf valueFromSP.Contains("/") Then
+            'Relative url was specified without front slash.
+            valueFromSP = "/" & valueFromSP
+            ' Same split as the server-relative case, once the leading slash is added.
+            Dim relativeWebUrl As String = If(valueFromSP.Contains("/Lists/"), valueFromSP.Substring(0, valueFromSP.IndexOf("/Lists/") + 1), valueFromSP)
+            Dim currentWeb As SPWeb = currentSite.OpenWeb(relativeWebUrl)
+            Return currentWeb.GetList(valueFromSP)
+        ElseIf IsGUID(valueFromSP) Then
+            ' Every web in the site collection is tried, and the first match wins. GetList
+            ' throws when the list is absent, hence the empty Catch; a web without it is disposed.
+            For Each currentWeb As SPWeb In currentSite.AllWebs
+                Try
+                    Return currentWeb.Lists.GetList(New Guid(valueFromSP), False)
+                Catch
+                    'Purposely mask the error that normally gets thrown when a list is not found.
+                End Try
+                currentWeb.Dispose()
+            Next
+        Else
+            'Assume that the value is the list title.
+            For Each currentWeb As SPWeb In currentSite.AllWebs
+                Try
+                    ' TryGetList returns Nothing when no list has that title. With
+                    ' duplicate titles, the first web in AllWebs order wins.
+                    Dim foundList As SPList = currentWeb.Lists.TryGetList(valueFromSP)
+                    If foundList IsNot Nothing Then
+                        Return foundList
+                    End If
+                Catch
+                    'Purposely mask the error that normally gets thrown when a list is not found.
+                End Try
+                currentWeb.Dispose()
+            Next
+        End If
         ' Reached when no web holds the list; the constructor then fails with "Cannot find
         ' list."
         Return Nothing

@@ -1,6 +1,7 @@
 Imports Microsoft.SharePoint
 Imports Xunit
 Imports Ixlavan.SP.ImportDataTImer
+Imports Ixlavan.SP.ImportDataTImer.Extensions
 
 Public Class ImportDataTimerTests
 
@@ -57,14 +58,15 @@ Public Class ImportDataTimerTests
     End Sub
 
     <Fact>
-    Public Sub UserColumnsTakeTheLastMatchAndKeepTheOldValueWithoutOne()
-        Sql("DROP TABLE IF EXISTS p2_owners; CREATE TABLE p2_owners (sku VARCHAR(9), owner VARCHAR(30)); INSERT INTO p2_owners VALUES ('U1', 'ann'), ('U2', '3'), ('U3', 'zed')")
+    Public Sub UserColumnsTakeTheFirstMatchAndKeepTheOldValueWithoutOne()
+        Sql("DROP TABLE IF EXISTS p2_owners; CREATE TABLE p2_owners (sku VARCHAR(9), owner VARCHAR(30)); INSERT INTO p2_owners VALUES ('U1', 'ann'), ('U2', '3'), ('U3', 'zed'), ('U4', '')")
         Dim web As SPWeb = Load(ProductsWith(<Item ID="1"><Value Field="UniqueField">U3</Value><Value Field="Owner">1;#Ann Smith</Value></Item>), Settings(Setting("Owners", "SELECT sku AS UniqueField, owner AS Owner FROM p2_owners")))
         RunTimer()
         Dim owners As Dictionary(Of String, String) = Items(web, "Products").ToDictionary(Function(i) CStr(i("UniqueField")), Function(i) CStr(i("Owner")))
-        Assert.Equal("2;#Ann", owners("U1"))
+        Assert.Equal("1;#Ann Smith", owners("U1"))
         Assert.Equal("3;#Bob Stone", owners("U2"))
         Assert.Equal("1;#Ann Smith", owners("U3"))
+        Assert.Null(owners("U4"))
     End Sub
 
     <Fact>
@@ -91,6 +93,36 @@ Public Class ImportDataTimerTests
             Assert.True(IsDate(recurrence(8)))
             Assert.Equal("Failed", LastResult(web, reason(0)).Description)
         Next
+    End Sub
+
+    <Fact>
+    Public Sub EachContentDatabaseRunsOnItsOwnListsAfterAFailedRun()
+        ' A Recurrence of fewer than nine columns can't be stamped, so the first database's run fails.
+        Dim broken As XElement = Setting("Broken", "SELECT 'B1' AS UniqueField")
+        broken.Elements().First(Function(v) v.@Field = "Recurrence").Value = ";#Hourly;#1;#"
+        ' The second database's site lies below the server's root and names its list by server-relative URL.
+        Dim references As String() = {"/sites/x/Lists/Jobs", "sites/x/Lists/Jobs"}
+        LoadFarm(FarmWith(<Site Url="http://localhost"><Web Url="/"><%= Products %><%= Settings(broken) %></Web></Site>,
+                          OtherSite(Settings((From r In references Select Setting(r, "SELECT '" & r & "' AS UniqueField", destination:=r)).ToArray()))))
+        Dim site As New SPSite("http://localhost")
+        Dim job As New ImportDataTimerJob(ImportDataTimerJob.JOB_NAME, site.WebApplication)
+        Assert.ThrowsAny(Of Exception)(Sub() job.Execute(site.WebApplication.ContentDatabases(0).Id))
+        job.Execute(site.WebApplication.ContentDatabases(1).Id)
+
+        Dim other As SPWeb = New SPSite("http://localhost/sites/x").OpenWeb()
+        Assert.Equal(references, Items(other, "Jobs").Select(Function(i) CStr(i("UniqueField"))))
+        Assert.Equal(2, Items(other, "ImportDataTimerResults").Count)
+
+        ' A content database whose site has no settings list is passed over.
+        LoadFarm(FarmWith(<Site Url="http://localhost"><Web Url="/"/></Site>), False)
+        RunTimer()
+    End Sub
+
+    <Fact>
+    Public Sub MajorVersionFileOfANewDocumentIsItsFirstDraft()
+        Dim web As SPWeb = Load(<List Title="Docs" Url="Docs" Type="DocumentLibrary" EnableVersioning="true"><Item ID="1"><Version Label="0.1" Level="Draft"/></Item></List>)
+        Dim document As SPListItem = Items(web, "Docs")(0)
+        Assert.Same(document.File, document.GetMajorVersionFile())
     End Sub
 
     <Fact>

@@ -160,15 +160,20 @@ Namespace Microsoft.SharePoint
 
         ''' <summary>By display, internal or static name; throws when none has it.</summary>
         Public Function GetField(ByVal strName As String) As SPField
-            Return Found(If(Entries.Find(Function(f) String.Equals(f.Title, strName, StringComparison.OrdinalIgnoreCase)), FindByInternalName(strName)), strName)
+            Return Found(FindByName(strName), strName)
         End Function
 
         Public Function GetFieldByInternalName(ByVal strName As String) As SPField
             Return Found(FindByInternalName(strName), strName)
         End Function
 
-        Public Function ContainsFieldWithStaticName(ByVal staticName As String) As Boolean
-            Return FindByInternalName(staticName) IsNot Nothing
+        ''' <summary>True when a field has that display or internal name.</summary>
+        Public Function ContainsField(ByVal fieldName As String) As Boolean
+            Return FindByName(fieldName) IsNot Nothing
+        End Function
+
+        Private Function FindByName(ByVal name As String) As SPField
+            Return If(Entries.Find(Function(f) String.Equals(f.Title, name, StringComparison.OrdinalIgnoreCase)), FindByInternalName(name))
         End Function
 
         Friend Function FindByInternalName(ByVal name As String) As SPField

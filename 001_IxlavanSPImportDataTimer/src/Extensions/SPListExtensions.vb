@@ -10,8 +10,8 @@ Module SPListExtensions
         Dim index As Integer
 
         If TypeOf list Is SPDocumentLibrary Then
-            ' remove 'Form.aspx' mid list default view Url
-            index = temp.IndexOf("Forms") + 6
+            ' remove 'Forms/AllItems.aspx' from the library default view Url
+            index = temp.IndexOf("Forms")
             temp = temp.Remove(index)
 
             ' remove trailing slash

@@ -97,9 +97,9 @@ Public Module SPListItemExensions
         Public Function GetMajorVersionFile(ByVal item As SPListItem) As SPFile
             If item.ParentList.EnableVersioning Then
                 For i As Integer = 0 To item.Versions.Count - 1 Step 1
-                    ' Accepts only whole-number labels: "3.0" passes because CInt gives 3, which
-                    ' equals 3.0, while "3.1" fails.
-                    If (item.Versions(i).IsCurrentVersion OrElse item.Versions(i).Level = SPFileLevel.Published) AndAlso CInt(item.Versions(i).VersionLabel) = item.Versions(i).VersionLabel Then
+                    ' Accepts only whole-number labels, read with a dot as the decimal separator in
+                    ' any culture: "3.0" passes because CInt gives 3, which equals 3.0, while "3.1" fails.
+                    If (item.Versions(i).IsCurrentVersion OrElse item.Versions(i).Level = SPFileLevel.Published) AndAlso CInt(Val(item.Versions(i).VersionLabel)) = Val(item.Versions(i).VersionLabel) Then
                         ' At index 0 the item's own File is returned instead of a file version.
                         If i = 0 Then
                             Return item.File

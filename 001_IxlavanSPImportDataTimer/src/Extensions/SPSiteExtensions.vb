@@ -11,49 +11,46 @@ Public Module SPSiteExtensions
     ''' <remarks></remarks>
     <System.Runtime.CompilerServices.Extension()> _
     Public Function TryFindList(ByVal site As SPSite, ByVal value As String) As SPList
-        ' The Using block disposes the SPSite passed in, so the caller must not use it after this
-        ' call.
-        Using site
-            If value.StartsWith("http") Then
-                ' try to find by url
-                Using web As SPWeb = site.OpenWeb()
-                    Return web.GetList(value)
-                End Using
-            ElseIf value.StartsWith("/") Then
-                ' use top level web
-                Dim path As String = value.Substring(0, value.IndexOf("/Lists/") + 1)
+        ' The list found stays tied to the site passed in, which the caller disposes once it no
+        ' longer uses the list.
+        If value.StartsWith("http") Then
+            ' try to find by url
+            Dim web As SPWeb = site.OpenWeb()
+            Return web.GetList(value)
+        ElseIf value.StartsWith("/") Then
+            ' use top level web; without "/Lists/" the web that holds the URL is opened
+            Dim path As String = If(value.Contains("/Lists/"), value.Substring(0, value.IndexOf("/Lists/") + 1), value)
 
-                Using web As SPWeb = site.OpenWeb(path)
-                    Return web.GetList(site.Url & value)
-                End Using
-            ElseIf value.Contains("/") Then
-                ' A path without a leading slash gets one added, then is resolved the same way as
-                ' a server-relative path.
-                value = "/" + value
-                Dim path As String = value.Substring(0, value.IndexOf("/Lists/") + 1)
+            Dim web As SPWeb = site.OpenWeb(path)
+            Return web.GetList(value)
+        ElseIf value.Contains("/") Then
+            ' A path without a leading slash gets one added, then is resolved the same way as
+            ' a server-relative path.
+            value = "/" + value
+            Dim path As String = If(value.Contains("/Lists/"), value.Substring(0, value.IndexOf("/Lists/") + 1), value)
 
-                Using web As SPWeb = site.OpenWeb(path)
-                    Return web.GetList(site.Url & value)
-                End Using
-            ElseIf value.IsGuid Then
-                ' Webs are tried in AllWebs order. GetList throws when the ID is not in a web, and
-                ' that exception is ignored so the next web is tried.
-                For Each web As SPWeb In site.AllWebs
-                    Try
-                        Return web.Lists.GetList(New Guid(value), False)
-                    Catch
-                    End Try
-                Next
-            Else
-                For Each web As SPWeb In site.AllWebs
-                    Try
-                        Dim found As SPList = web.Lists.TryGetList(value)
-                        If found IsNot Nothing Then Return found
-                    Catch
-                    End Try
-                Next
-            End If
-        End Using
+            Dim web As SPWeb = site.OpenWeb(path)
+            Return web.GetList(value)
+        ElseIf value.IsGuid Then
+            ' Webs are tried in AllWebs order. GetList throws when the ID is not in a web, and
+            ' that exception is ignored so the next web is tried; a web without it is disposed.
+            For Each web As SPWeb In site.AllWebs
+                Try
+                    Return web.Lists.GetList(New Guid(value), False)
+                Catch
+                End Try
+                web.Dispose()
+            Next
+        Else
+            For Each web As SPWeb In site.AllWebs
+                Try
+                    Dim found As SPList = web.Lists.TryGetList(value)
+                    If found IsNot Nothing Then Return found
+                Catch
+                End Try
+                web.Dispose()
+            Next
+        End If
 
         ' Reached when no web holds the list with that ID or title, or when the site has no webs.
         Return Nothing

@@ -86,9 +86,10 @@ Namespace Extensions
         Public Function GetMajorVersionFile(ByVal item As SPListItem) As SPFile
             If item.ParentList.EnableVersioning Then
                 For i As Integer = 0 To item.Versions.Count - 1
-                    ' CInt equals CDbl only for whole-number labels: "2.0" gives 2 = 2 and is a
-                    ' major version, while "2.3" gives 2 ≠ 2.3 and is skipped.
-                    If (item.Versions.Item(i).IsCurrentVersion OrElse item.Versions.Item(i).Level = SPFileLevel.Published) AndAlso CInt(item.Versions.Item(i).VersionLabel) = CDbl(item.Versions.Item(i).VersionLabel) Then
+                    ' Val reads the label with a dot as the decimal separator in any culture: "2.0"
+                    ' gives 2 = 2 and is a major version, while "2.3" gives 2 ≠ 2.3 and is skipped,
+                    ' unless it is the document's only version.
+                    If (item.Versions.Item(i).IsCurrentVersion OrElse item.Versions.Item(i).Level = SPFileLevel.Published) AndAlso (CInt(Val(item.Versions.Item(i).VersionLabel)) = Val(item.Versions.Item(i).VersionLabel) OrElse item.Versions.Count = 1) Then
                         ' Index 0 is the current version, whose file is item.File itself; older
                         ' versions are fetched by their label.
                         If i = 0 Then
@@ -103,7 +104,7 @@ Namespace Extensions
                 Return item.File
             End If
             ' With versioning on, Nothing is returned when no version is both published or current
-            ' and whole-numbered.
+            ' and whole-numbered, and there is more than one version.
             Return Nothing
         End Function
 
