@@ -136,7 +136,7 @@ Public Class SettingItem
         ' slash, a list GUID, or a list title, tested in that order.
         Dim valueFromSP As String = item("Destination List").ToString
         ' The search is limited to the site collection that holds this setting item. The list found
-        ' stays tied to that site, which the job disposes after the item's run.
+        ' stays tied to that site, which the job disposes when its run ends.
         Dim currentSite As SPSite = item.Web.Site
         'See what the list reference looks like.
         If valueFromSP.StartsWith("http") Then
