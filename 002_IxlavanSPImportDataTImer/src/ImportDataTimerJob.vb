@@ -186,7 +186,7 @@ Public Class ImportDataTimerJob
                 End Using
             End Using
         Finally
-            ' Set the class level UDLCollections to Nothing so that they do not hang around for a prolonged period.  One execution can import quite a bit of 
+            ' Set the class level lists to Nothing so that they do not hang around for a prolonged period.  One execution can import quite a bit of 
             ' data and therefore memory, so we should try to release any holds asap. This happens also when the run fails, so a run for
             ' another content database finds its own lists.
             _historyList = Nothing
@@ -279,9 +279,9 @@ Public Class ImportDataTimerJob
                 For i As Integer = 0 To dr.FieldCount - 1
 
                     Dim fieldName As String = dr.GetName(i)
-                    Dim moearListItemField As SPField = item.Fields.GetFieldByInternalName(destList.Fields(fieldName).InternalName)
+                    Dim listItemField As SPField = item.Fields.GetFieldByInternalName(destList.Fields(fieldName).InternalName)
 
-                    If moearListItemField.Type = SPFieldType.User Then
+                    If listItemField.Type = SPFieldType.User Then
                         Dim users As SPUserCollection = web.AllUsers
                         Dim userFieldValue As String = dr(i).ToString
                         ' The first matching user wins. An empty value, a prefix of every name, is
