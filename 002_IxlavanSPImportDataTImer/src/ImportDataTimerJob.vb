@@ -330,12 +330,12 @@ Public Class ImportDataTimerJob
     Public Function Url(ByVal list As SPList) As String
         Dim urlText As String = list.DefaultViewUrl
         If TypeOf (list) Is SPDocumentLibrary Then
-            Dim libUrl As Integer = urlText.IndexOf("Forms") + 6
-            urlText = urlText.Remove(libUrl)
+            Dim formsIndex As Integer = urlText.IndexOf("Forms") + 6
+            urlText = urlText.Remove(formsIndex)
             If urlText.EndsWith("/") Then urlText = urlText.Remove(urlText.LastIndexOf("/"))
         Else
-            Dim listUrl As Integer = urlText.LastIndexOf("/")
-            urlText = urlText.Remove(listUrl)
+            Dim lastIndex As Integer = urlText.LastIndexOf("/")
+            urlText = urlText.Remove(lastIndex)
         End If
 
         Return urlText
