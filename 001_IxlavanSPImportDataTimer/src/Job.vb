@@ -625,7 +625,7 @@ Public Class Job
     Dim historyUrl As New Microsoft.SharePoint.SPFieldUrlValue
     ' The link filters the history list by this run's logger Id. %5F is an encoded underscore in
     ' the field's internal name.
-    historyUrl.Url = String.Format("/lists/{0}/AllItems.aspx?FilterField1=Result%5Fx0020%5FId&FilterValue1={1}", "ImportDataTimerHistory", Log.Id)
+    historyUrl.Url = String.Format("/lists/{0}/AllItems.aspx?FilterField1=Result%5Fx0020%5FId&FilterValue1={1}", ImportDataTimerJob.HISTORY_LIST_TITLE, Log.Id)
     historyUrl.Description = Value
     Item("Last Occurrence Result") = historyUrl
     Item("Last Occurrence Message") = message

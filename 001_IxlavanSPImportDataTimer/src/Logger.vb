@@ -66,7 +66,7 @@ Public Class Logger
     Private ReadOnly Property HistoryList() As SPList
         Get
             If _HistoryList Is Nothing Then
-                _HistoryList = Web.Lists.TryGetList("ImportDataTimerHistory")
+                _HistoryList = Web.Lists.TryGetList(ImportDataTimerJob.HISTORY_LIST_TITLE)
             End If
 
             Return _HistoryList
@@ -131,7 +131,7 @@ Public Class Logger
                 Dim pr As SPFieldUrlValue = New SPFieldUrlValue()
                 ' WSS can't use Url(), SPSite::MakeFullUrl() because it must point to the SharePoint Site 
                 ' and not where the SharePoint Timer Service is install.
-                pr.Url = String.Format("{0}/lists/{1}/", HistoryList.ParentWeb.Url, "ImportDataTimerSettings")
+                pr.Url = String.Format("{0}/lists/{1}/", HistoryList.ParentWeb.Url, ImportDataTimerJob.SETTINGS_LIST_TITLE)
                 pr.Description = "Settings List"
 
                 item("Parent Result") = pr
@@ -158,7 +158,7 @@ Public Class Logger
         If String.IsNullOrEmpty(strMessage) Then Return
         SPDiagnosticsService.Local.WriteTrace(0, _
     New SPDiagnosticsCategory( _
-        "ImportDataTimerJob"  _
+        ImportDataTimerJob.JOB_NAME _
             , TraceSeverity.Monitorable  _
             , EventSeverity.Error), _
         TraceSeverity.Monitorable, _
