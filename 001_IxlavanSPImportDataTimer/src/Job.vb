@@ -614,7 +614,6 @@ Public Class Job
     If Not String.IsNullOrEmpty(Item("Recurrence")) Then
       Dim frequency As New Microsoft.SharePoint.SPFieldMultiColumnValue(Item("Recurrence").ToString())
 
-      ''<optimization>
       '' Date run last time is column 8.
       frequency(8) = Date.Now.ToString("MM/dd/yyyy hh:mm:ss tt")
 
@@ -633,7 +632,6 @@ Public Class Job
     Item.Update()
     Item.ParentList.ParentWeb.AllowUnsafeUpdates = False
     Log.AddHistory(LogLevel.Verbose, String.Format("Job status changed to '{0}' with message '{1}'.", Value, message))
-    ''</optimization>
   End Sub
 
 #End Region 'Status

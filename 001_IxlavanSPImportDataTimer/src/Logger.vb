@@ -141,9 +141,7 @@ Public Class Logger
                 HistoryList.ParentWeb.AllowUnsafeUpdates = False
 
             Catch ex As Exception
-                'impress operations team
                 Logger.logTraceInfo(String.Format("ex, JobName={0}", _JobName))
-                'break down in steps
                 Logger.logTraceInfo(String.Format("ex.Message={0}", ex.Message))
                 Logger.logTraceInfo(String.Format("ex.StackTrace={0}", ex.StackTrace))
 
